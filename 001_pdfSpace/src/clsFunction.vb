@@ -169,6 +169,7 @@ Public Class clsFunction
             dicTmp.Add(strPdfPath, clsW)
 
             PdfAdd = PdfAddListView(AppForm, dicTmp)
+            If PdfAdd Then AppForm.bolEdit = True
 
         Catch ex As Exception
             ErrLog(AppForm.lblStatus, ex, "PdfAdd")
@@ -388,6 +389,7 @@ Public Class clsFunction
                     SetMessage(AppForm.lblStatus, _
                              String.Format(My.Resources.M_SaveOK, strLinkPath), _
                              System.Windows.Media.Brushes.Blue)
+                    AppForm.bolEdit = False
                 End If
                 AppForm.Title = "PdfSpace - " & System.IO.Path.GetFileNameWithoutExtension(strLinkPath) _
                     & "(" & AppForm.dicPdfList.Count.ToString("#,##0") & "個のPDFファイル)"
@@ -498,6 +500,8 @@ Public Class clsFunction
         End Try
     End Sub
     Public Shared Function GetAdobePath() As String
+        ' The path set in the settings dialog comes first; the registry is read only when it is empty.
+        If My.Settings.AdobePath <> "" Then Return My.Settings.AdobePath
         Dim Key As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\Acrobat.exe"
         Dim AcrobatKey As Microsoft.Win32.RegistryKey = _
         Microsoft.Win32.Registry.LocalMachine.OpenSubKey(Key)

@@ -245,7 +245,7 @@ Class pdfPrint
                         ' reader or this copy's process has exited, the file is marked aborted and
                         ' its remaining copies are skipped.
                         While (True)
-                            Threading.Thread.Sleep(intWatiMiliTime)
+                            System.Threading.Thread.Sleep(intWatiMiliTime)
                             clsFunction.DoEvents()
 
                             If p.HasExited = True OrElse pp.HasExited = True Then
@@ -284,7 +284,7 @@ Class pdfPrint
                         'Spooled status check
                         While (True)
                             clsFunction.DoEvents()
-                            Threading.Thread.Sleep(intWatiMiliTime)
+                            System.Threading.Thread.Sleep(intWatiMiliTime)
                             If dicSpooled.ContainsKey(intJobid) = True Then
                                 dicSpooled.Remove(intJobid)
                                 If dicPgWatch.ContainsKey(intJobid) = True Then

@@ -890,6 +890,7 @@ Partial Public Class pdfSpace
 
             ' リスト再表示
             PdfAddListView(Me, dicNowDictionary)
+            bolEdit = True
 
         Catch ex As Exception
             ErrLog(lblStatus, ex, "Up")
@@ -987,6 +988,7 @@ Partial Public Class pdfSpace
 
             ' ハッシュテーブルに格納された状態からgridに印字する
             PdfAddListView(Me, dicNowDictionary)
+            bolEdit = True
 
         Catch ex As Exception
             ErrLog(lblStatus, ex, "Down")
@@ -1032,6 +1034,7 @@ Partial Public Class pdfSpace
                     dicPdfList.Remove(strKey)
                 End If
             Next
+            bolEdit = True
 
             SetPrintEnable(Me, False)
 
@@ -1159,7 +1162,9 @@ Partial Public Class pdfSpace
             objSetting.ShowDialog()
             ' Row height is read from txtSearchName again after the settings dialog closes.
             lstFile.ItemContainerStyleSelector = New StockListItemStyleSelector(mnuFileList, cnvFileListColor, txtSearchName.Height)
-            lstSearchList.ItemContainerStyleSelector = New StockListItemStyleSelector(Nothing, Nothing, txtSearchName.Height)
+            lstThumbnail.ItemContainerStyleSelector = New StockListItemStyleSelector(mnuFileList, cnvFileListColor, intThumbnailSize)
+            lstSearchList.ItemContainerStyleSelector = New StockListItemStyleSelector(mnuSearchList, Nothing, txtSearchName.Height)
+            lstSearchThumbnail.ItemContainerStyleSelector = New StockListItemStyleSelector(mnuSearchList, Nothing, intSearchThumbnailSize)
 
         Catch ex As Exception
             ErrLog(lblStatus, ex, "mnuSetting_Click")
@@ -1853,6 +1858,16 @@ Partial Public Class pdfSpace
             ErrLog(lblStatus, ex, "PdfInfo")
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' 終了時に表示状態を保存し、次回の起動時に戻す
+    ''' </summary>
+    Private Sub pdfSpace_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
+        My.Settings.Thumbnail = bolThumbnail
+        My.Settings.Preview = bolPreview
+        My.Settings.Info = bolPdfInfo
+        My.Settings.Save()
     End Sub
 
     Private Sub btnInfoClose_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnInfoClose.Click
