@@ -10,11 +10,7 @@ Imports System.Reflection.Emit
 ''' </summary>
 Friend Module WpfTypesForSettings
 
-    Private bolInstalled As Boolean
-
     Friend Sub Install()
-        If bolInstalled Then Return
-        bolInstalled = True
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolvePresentationCore
     End Sub
 
