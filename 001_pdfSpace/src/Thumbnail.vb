@@ -11,6 +11,9 @@ Public Class Thumbnail
         <DllImport("shell32.dll", EntryPoint:="SHGetDesktopFolder", CharSet:=CharSet.Auto)> _
         Public Shared Function SHGetDesktopFolder(<Out()> ByRef ppshf As IShellFolder) As Integer
         End Function
+        <DllImport("gdi32.dll")> _
+        Public Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+        End Function
     End Class
     '解説：http://support.microsoft.com/kb/262552/ja
     <ComImport, InterfaceType(ComInterfaceType.InterfaceIsIUnknown), Guid("000214E6-0000-0000-C000-000000000046")> _
@@ -118,7 +121,8 @@ Public Class Thumbnail
         pSize.cy = sizepic
         uFlags = IEIFLAG.ASPECT Or IEIFLAG.SCREEN
         hImg = New IntPtr(0)
-        pPtrToThumbCache = System.Runtime.InteropServices.Marshal.AllocHGlobal(MAX_PATH)    'バッファ確保
+        ' GetLocation is told MAX_PATH wide characters, two bytes each.
+        pPtrToThumbCache = System.Runtime.InteropServices.Marshal.AllocHGlobal(MAX_PATH * 2)    'バッファ確保
 
         ' Any exception here is swallowed, so hImg stays zero and the method returns Nothing.
         Try
@@ -129,6 +133,8 @@ Public Class Thumbnail
         End Try
         If Not hImg.Equals(IntPtr.Zero) Then
             thumb = System.Drawing.Image.FromHbitmap(hImg)
+            ' FromHbitmap copies the bitmap, so the extractor's handle is freed here.
+            ShellInterop.DeleteObject(hImg)
         Else
             thumb = Nothing
         End If

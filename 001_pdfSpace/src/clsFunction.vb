@@ -108,14 +108,11 @@ Public Class clsFunction
                                    AppForm.Title)
 
                     Case Is = MsgBoxResult.Yes
-                        If AppForm.strlnkPath.Length = 0 Then
-                            SavePdfLinkAs(AppForm)
-                        Else
-                            SavePdfLink(AppForm, AppForm.strlnkPath)
-                        End If
-                        ' Yes returns True whether or not the save itself succeeded; a failed save
-                        ' only shows its message in the status bar.
-                        Return True
+                        ' The Save command, so the memos typed in the rows are saved too.
+                        AppForm.Save()
+                        ' A successful save clears bolEdit, so a failed or cancelled save returns
+                        ' False and the caller stops.
+                        Return Not AppForm.bolEdit
                     Case Is = MsgBoxResult.No
                         '処理なし
                         Return True
@@ -206,6 +203,7 @@ Public Class clsFunction
                 strBitMap = GetTempPathName(strWorkPath)
                 ' The JPEG stays in the work folder and is loaded from there through a file Uri.
                 img.Save(strBitMap, System.Drawing.Imaging.ImageFormat.Jpeg)
+                img.Dispose()
                 GetPdfImage = New Windows.Media.Imaging.BitmapImage(New Uri(strBitMap))
             Catch ex As Exception
             End Try
@@ -390,9 +388,9 @@ Public Class clsFunction
                              String.Format(My.Resources.M_SaveOK, strLinkPath), _
                              System.Windows.Media.Brushes.Blue)
                     AppForm.bolEdit = False
+                    AppForm.Title = "PdfSpace - " & System.IO.Path.GetFileNameWithoutExtension(strLinkPath) _
+                        & "(" & AppForm.dicPdfList.Count.ToString("#,##0") & "個のPDFファイル)"
                 End If
-                AppForm.Title = "PdfSpace - " & System.IO.Path.GetFileNameWithoutExtension(strLinkPath) _
-                    & "(" & AppForm.dicPdfList.Count.ToString("#,##0") & "個のPDFファイル)"
             Catch ex As Exception
                 ErrLog(AppForm.lblStatus, ex, "SavePdfLink")
             End Try
@@ -671,13 +669,15 @@ Public Class clsFunction
             'ProgIDとその説明を登録
             regkey = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(strAppName)
             regkey.SetValue("", strProgID)
+            regkey.Close()
 
             'ProgIDと関連付けられた実行方法を登録
-            regkey = regkey.CreateSubKey("shell\" & strVerb)
+            regkey = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(strAppName & "\shell\" & strVerb)
             regkey.SetValue("", strMenu)
+            regkey.Close()
 
             ' コマンドの設定
-            regkey = regkey.CreateSubKey("command")
+            regkey = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(strAppName & "\shell\" & strVerb & "\command")
             regkey.SetValue("", strCommand)
             regkey.Close()
 

@@ -31,20 +31,21 @@ Public Class clsPdfInfo
 
     'Pdfファイル情報取得
     Public Shared Function GetPdfInfo(ByVal strPdfPath As String, ByRef datPdfInfo As PdfInfo) As Boolean
+        Dim objPdfReader As Object = Nothing
         Try
             If System.IO.File.Exists(strPdfPath) = False Then
                 Return False
             End If
 
             ' The DLL is looked for next to the executable, not in the current directory.
-            Dim strDllPath As String = System.IO.Path.GetDirectoryName(Environment.GetCommandLineArgs(0)) & "\" & DLL_ITEXTSHARP
+            Dim strDllPath As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, DLL_ITEXTSHARP)
             If System.IO.File.Exists(strDllPath) = False Then
                 Return False
             End If
 
             Dim objAssemly As Reflection.Assembly = Reflection.Assembly.LoadFrom(strDllPath)
             Dim objType As Type = objAssemly.GetType("iTextSharp.text.pdf.PdfReader")
-            Dim objPdfReader As Object = Activator.CreateInstance(objType, New Object() {strPdfPath})
+            objPdfReader = Activator.CreateInstance(objType, New Object() {strPdfPath})
             Dim objRectangle As Object
             Dim dblPageWidth As Double
             Dim dblPageHeight As Double
@@ -83,6 +84,8 @@ Public Class clsPdfInfo
             objPdfReader.close()
             Return True
         Catch ex As Exception
+            ' A PDF that fails after it was opened is closed too, so its file is not left open.
+            If objPdfReader IsNot Nothing Then objPdfReader.close()
             Return False
         End Try
     End Function

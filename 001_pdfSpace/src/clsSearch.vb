@@ -135,8 +135,10 @@ Public Class clsSearch
             objBkgWorker.WorkerReportsProgress = True
             objBkgWorker.WorkerSupportsCancellation = True
             objBkgWorker.RunWorkerAsync()
+            Return True
         Catch ex As Exception
             clsFunction.ErrLog(objAppForm.lblStatus, ex, "SearchStart")
+            Return False
         End Try
     End Function
 

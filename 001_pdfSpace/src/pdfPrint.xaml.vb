@@ -150,7 +150,8 @@ Class pdfPrint
                 dicSpooling.Add(e.JobID, e.JobName)
             End If
         ElseIf (dicSpooling.ContainsKey(e.JobID) = True) Or (dicPgWatch.ContainsKey(e.JobID) = True) Then
-            dicSpooled.Add(e.JobID, e.JobName)
+            ' A job reports several statuses after spooling (printing, printed, deleting).
+            dicSpooled(e.JobID) = e.JobName
         End If
 
     End Sub
@@ -285,6 +286,13 @@ Class pdfPrint
                         While (True)
                             clsFunction.DoEvents()
                             System.Threading.Thread.Sleep(intWatiMiliTime)
+                            ' Closing the reader aborts this wait too, as it does the one above.
+                            If p.HasExited = True Then
+                                objPrintData.PrintStatus = "印刷は中断されました"
+                                listView.Items.Refresh()
+
+                                GoTo PRINTED
+                            End If
                             If dicSpooled.ContainsKey(intJobid) = True Then
                                 dicSpooled.Remove(intJobid)
                                 If dicPgWatch.ContainsKey(intJobid) = True Then

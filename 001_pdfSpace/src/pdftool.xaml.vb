@@ -656,7 +656,7 @@ Partial Public Class pdfSpace
     ''' 保存処理
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub Save()
+    Friend Sub Save()
 
         Try
 
@@ -1034,6 +1034,9 @@ Partial Public Class pdfSpace
                     dicPdfList.Remove(strKey)
                 End If
             Next
+            ' Copied so that a file added later goes to the end, as its row does, and not into a
+            ' removed key's place.
+            dicPdfList = New Dictionary(Of String, clsFileData)(dicPdfList)
             bolEdit = True
 
             SetPrintEnable(Me, False)
@@ -1483,7 +1486,7 @@ Partial Public Class pdfSpace
             SetMessage(lblStatus, "", Brushes.Blue)
 
             Dim drvRow As DataRowView
-            For Each drvRow In lstSearchList.SelectedItems
+            For Each drvRow In CType(sender, ListView).SelectedItems
                 ' Toggles Check on every selected row, not only the one clicked.
                 If drvRow.Row("Check") = True Then
                     drvRow.Row("Check") = False
@@ -1505,7 +1508,8 @@ Partial Public Class pdfSpace
             SetMessage(lblStatus, "", Brushes.Blue)
 
             Dim drvRow As DataRowView
-            For Each drvRow In lstFile.SelectedItems
+            ' The list or the thumbnail view that was double-clicked.
+            For Each drvRow In CType(sender, ListView).SelectedItems
                 If drvRow.Row("Check") = True Then
                     drvRow.Row("Check") = False
                 Else
@@ -1692,6 +1696,8 @@ Partial Public Class pdfSpace
                 grdPreview.Width = New GridLength(0)
 
                 prvPdf.Unload()
+                ' Forgotten with the unload, so showing the pane again loads the selection anew.
+                strPreviewdPdf = ""
                 grdPreviewSpliter.IsEnabled = False
 
             End If

@@ -326,10 +326,10 @@ namespace WpfMelriraControl
                 h2 = HueCircumference - 1;
             }
 
-            // Y grows downward, so it is inverted: Y = 0 gives 255 on a 256-high area, and Y = 256
-            // gives 0. No lower clamp is applied here. FromHsl clamps negative saturation when
-            // drawing.
-            int s2 = (int)((BitsPerPixel - pos.Y) * _BitsPerPixel_1 / h);
+            // Y grows downward, so it is inverted onto the displayed height: Y = 0 gives 255 and
+            // Y = h gives 0. No lower clamp is applied here. FromHsl clamps negative saturation
+            // when drawing.
+            int s2 = (int)((h - pos.Y) * _BitsPerPixel_1 / h);
             if (BitsPerPixel <= s2)
             {
                 s2 = _BitsPerPixel_1;
@@ -352,7 +352,8 @@ namespace WpfMelriraControl
             var pos = evt.GetPosition(selectBar);
 
             // Mouse capture on the bar lets Y leave the bar, so both ends are clamped to 0..255.
-            int l2 = (int)((BitsPerPixel - pos.Y) * _BitsPerPixel_1 / h);
+            // Like the thumb, the displayed height maps the bottom to 0 and the top to 255.
+            int l2 = (int)((h - pos.Y) * _BitsPerPixel_1 / h);
             if (l2 < 0)
             {
                 l2 = 0;
@@ -487,8 +488,8 @@ namespace WpfMelriraControl
             int hh = 2 * r - g - b;
             // Hue comes from the atan2 of the chroma-plane projection, not from the piecewise
             // max-channel formula. For example, pure red (255, 0, 0) gives atan2(0, 510) = 0°.
-            // When 2r - g - b is 0, hue is reported as 0.
-            double h = (hh == 0)
+            // For gray (c = 0), hue is reported as 0.
+            double h = (c == 0)
                 ? 0.0
                 : Math.Atan2(Math.Sqrt(3) * (g - b), hh) * 360.0 / (2.0 * Math.PI);
             double l = (max + min) / 2.0;

@@ -118,6 +118,9 @@ namespace WpfMelriraControl
 
             // 内部部品
             slider = new Slider();
+            // The slider's own default range is 0..10; it starts from ValueMax instead, since the
+            // callback below runs only when ValueMax changes.
+            slider.Maximum = ValueMax;
 
             // バインディングを行う
             var validationRule = new NumericTextValidationRule(this);
@@ -263,10 +266,14 @@ namespace WpfMelriraControl
             // decimals, group separators and numbers outside the long range.
             if (long.TryParse(str, out val))
             {
-                Value = val;
+                // A number outside ValueMin..ValueMax only beeps and leaves Value as it is.
                 if (val < ValueMin || ValueMax < val)
                 {
                     System.Media.SystemSounds.Beep.Play();
+                }
+                else
+                {
+                    Value = val;
                 }
             }
             else

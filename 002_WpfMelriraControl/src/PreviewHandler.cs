@@ -135,7 +135,8 @@ namespace WpfMelriraControl
             {
                 pstatstg.grfMode |= STGM_WRITE;
             }
-            else
+            // A read-only stream keeps mode 0, which is STGM_READ.
+            else if (_stream.CanRead == false)
             {
                 throw new IOException();
             }
