@@ -103,16 +103,16 @@ Public Class StockListItemStyleSelector
     End Sub
 
     Public Overrides Function SelectStyle(ByVal item As Object, ByVal container As DependencyObject) As System.Windows.Style
-        ' The container must belong to a ListView, because lvi is used without a Nothing check.
-        Dim lvi As ListView = ItemsControl.ItemsControlFromItemContainer(container)
+        ' The container must belong to a ListView, because lstView is used without a Nothing check.
+        Dim lstView As ListView = ItemsControl.ItemsControlFromItemContainer(container)
         ' Even positions get Back1 and odd positions get Back2, so index 0 uses Back1 and index 1
         ' uses Back2.
-        Dim index As Integer = lvi.ItemContainerGenerator.IndexFromContainer(container)
+        Dim index As Integer = lstView.ItemContainerGenerator.IndexFromContainer(container)
         ' The row template is looked up only in this ListView's own Resources.
         Dim Style As Style = New Style(GetType(ListViewItem))
 
         'ListViewItemのスタイルテンプレートをカスタマイズしたものに置き換え
-        Style.Setters.Add(New Setter(Control.TemplateProperty, lvi.Resources("ListViewItemWithoutAnyTrigger")))
+        Style.Setters.Add(New Setter(Control.TemplateProperty, lstView.Resources("ListViewItemWithoutAnyTrigger")))
 
         '行の高さ
         Style.Setters.Add(New Setter(FrameworkElement.HeightProperty, CObj(dblRowHeight)))
@@ -130,8 +130,8 @@ Public Class StockListItemStyleSelector
         ' Fore1 and Fore2. With no Path, the converter receives the whole row item.
         If cnvListColor IsNot Nothing Then
             'データにより前景色を変化させる
-            Dim CanvListColorBinding As New System.Windows.Data.Binding() With {.Converter = cnvListColor}
-            Style.Setters.Add(New Setter(Control.ForegroundProperty, CanvListColorBinding))
+            Dim bndListColor As New System.Windows.Data.Binding() With {.Converter = cnvListColor}
+            Style.Setters.Add(New Setter(Control.ForegroundProperty, bndListColor))
         End If
 
         'コンテキストメニュー

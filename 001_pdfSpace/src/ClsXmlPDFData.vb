@@ -59,8 +59,8 @@ Public Class clsXmlPdfData
                 fileinfo.strMemo = cfileinfo.Memo
                 ' The key is built from folder and name, so a repeated path makes Add throw and
                 ' the whole load returns False.
-                Dim FILE_KEY As String = clsFunction.FilePath(fileinfo.strParentFolder, fileinfo.strName)
-                dicPdfList.Add(FILE_KEY, fileinfo)
+                Dim strKey As String = clsFunction.FilePath(fileinfo.strParentFolder, fileinfo.strName)
+                dicPdfList.Add(strKey, fileinfo)
             Next cfileinfo
             Return True
         Catch ex As Exception

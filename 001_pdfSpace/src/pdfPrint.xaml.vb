@@ -203,13 +203,13 @@ Class pdfPrint
             prgStatus.Maximum = PdfLists.Count
             prgStatus.Value = 0
 
-            Dim IsNodata As Boolean
-            IsNodata = False
+            Dim bolHasData As Boolean
+            bolHasData = False
 
             For Each objPrintData As clsPrintData In listView.Items
                 prgStatus.Value += 1
                 clsFunction.DoEvents()
-                ' A file with a count of 0 is skipped. IsNodata becomes True once any copy is
+                ' A file with a count of 0 is skipped. bolHasData becomes True once any copy is
                 ' sent, which picks the final message.
                 If objPrintData.Cnt <> 0 Then
 
@@ -220,7 +220,7 @@ Class pdfPrint
 
                     For i = 0 To objPrintData.Cnt - 1
 
-                        IsNodata = True
+                        bolHasData = True
                         Dim pp As System.Diagnostics.Process
 
                         pp = New System.Diagnostics.Process()
@@ -312,7 +312,7 @@ Class pdfPrint
 PRINTED:
             Next
 
-            If IsNodata Then
+            If bolHasData Then
                 clsFunction.SetMessage(lblStatus, "印刷処理を完了しました。", Brushes.Blue)
             Else
                 clsFunction.SetMessage(lblStatus, "印刷対象がありませんでした。", Brushes.Blue)

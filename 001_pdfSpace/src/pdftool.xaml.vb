@@ -117,8 +117,8 @@ Partial Public Class pdfSpace
             dicPdfList = New Dictionary(Of String, clsFileData)
 
             ' The search pane starts collapsed at zero width; Search opens it to 332.
-            grdMain1.MinWidth = 0
-            grdMain1.Width = New GridLength(0)
+            grdSearch.MinWidth = 0
+            grdSearch.Width = New GridLength(0)
             bolInitSearchSetting = False
 
             Me.Title = AppTitle
@@ -752,8 +752,8 @@ Partial Public Class pdfSpace
             SetMessage(lblStatus, "", Brushes.Blue)
 
             InitSearchSetting(False)
-            grdMain1.MinWidth = 332
-            grdMain1.Width = New GridLength(332)
+            grdSearch.MinWidth = 332
+            grdSearch.Width = New GridLength(332)
             tabSearch.SelectedIndex = 0
             txtSearchName.Focus()
             ' The splitter is enabled only while the pane is open, so a closed pane cannot be
@@ -1417,19 +1417,19 @@ Partial Public Class pdfSpace
 
         Try
 
-            Dim itmSearchPlaceChlidren As Object
-            Dim btpSearchPlaceParent As Type
+            Dim itmSearchPlaceChild As Object
+            Dim typSearchPlaceChild As Type
             Dim chkFolder As CheckBox
             Dim aryTags As String()
             Dim strTag As String
 
-            For Each itmSearchPlaceChlidren In itmParent.Items
-                btpSearchPlaceParent = itmSearchPlaceChlidren.GetType
+            For Each itmSearchPlaceChild In itmParent.Items
+                typSearchPlaceChild = itmSearchPlaceChild.GetType
                 ' Recurses into nested TreeViewItems so check boxes at any depth are found.
-                If btpSearchPlaceParent Is GetType(TreeViewItem) Then
-                    GetSearchPlaceSetting(itmSearchPlaceChlidren, aryPlace)
-                ElseIf btpSearchPlaceParent Is GetType(CheckBox) Then
-                    chkFolder = itmSearchPlaceChlidren
+                If typSearchPlaceChild Is GetType(TreeViewItem) Then
+                    GetSearchPlaceSetting(itmSearchPlaceChild, aryPlace)
+                ElseIf typSearchPlaceChild Is GetType(CheckBox) Then
+                    chkFolder = itmSearchPlaceChild
                     ' IsChecked is nullable. Only True counts, so an indeterminate box is skipped.
                     If chkFolder.IsChecked = True Then
                         ' A tag may hold several paths separated by "|". Each path is added once,
@@ -1525,8 +1525,8 @@ Partial Public Class pdfSpace
 
     Private Sub btnSearchClose_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnSearchClose.Click
         ' 幅0
-        grdMain1.MinWidth = 0
-        grdMain1.Width = New GridLength(0)
+        grdSearch.MinWidth = 0
+        grdSearch.Width = New GridLength(0)
 
         ' Spliterの移動禁止
         grdSpliter.IsEnabled = False
