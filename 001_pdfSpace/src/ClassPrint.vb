@@ -115,7 +115,7 @@ Public Class StockListItemStyleSelector
         Style.Setters.Add(New Setter(Control.TemplateProperty, lstView.Resources("ListViewItemWithoutAnyTrigger")))
 
         '行の高さ
-        Style.Setters.Add(New Setter(FrameworkElement.HeightProperty, CObj(dblRowHeight)))
+        Style.Setters.Add(New Setter(FrameworkElement.HeightProperty, dblRowHeight))
 
         '枠線の設定
         Style.Setters.Add(New Setter(Control.BorderThicknessProperty, New Thickness(0.0)))
@@ -153,7 +153,7 @@ Public Class StockListItemStyleSelector
         Dim fcnv As New FontSizeConverter
         ' A bare number string converts to device-independent pixels, so a hovered row's text is
         ' 13 units.
-        tg2.Setters.Add(New Setter(Control.FontSizeProperty, CDbl(CType(fcnv.ConvertFromString("13"), Double))))
+        tg2.Setters.Add(New Setter(Control.FontSizeProperty, CDbl(fcnv.ConvertFromString("13"))))
         Style.Triggers.Add(tg2)
 
         Return Style

@@ -26,8 +26,7 @@ Public Class clsXmlPdfData
                                                                                                 New XAttribute(atbUpdateDate, dicFiles.datUpdateDate), _
                                                                                                 New XAttribute(atbMemo, dicFiles.strMemo)))
 
-            Dim xmlSave As XElement = New XElement(xmlDoc)
-            xmlSave.Save(strSavePath)
+            xmlDoc.Save(strSavePath)
             Return True
         Catch ex As Exception
             strError = ex.Message

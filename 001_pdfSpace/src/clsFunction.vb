@@ -104,7 +104,7 @@ Public Class clsFunction
             If AppForm.bolEdit = True Then
 
                 Select Case MsgBox(My.Resources.Q_LnkSave, _
-                                   MsgBoxStyle.Question Or MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore, _
+                                   MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, _
                                    AppForm.Title)
 
                     Case Is = MsgBoxResult.Yes
@@ -260,9 +260,6 @@ Public Class clsFunction
                 ' The path is rebuilt from the folder and name columns rather than read from Key.
                 strPath = strFolder & "\" & strName
 
-                Dim imgBmp As New Windows.Media.Imaging.BitmapImage
-
-
                 ' Only rows without an image are rendered, so switching to thumbnail mode again
                 ' does not redo existing ones.
                 If dr.Item("Image") Is DBNull.Value Then
@@ -281,7 +278,7 @@ Public Class clsFunction
                                      ByVal bolInit As Boolean)
         Try
             ' Disabled toolbar buttons are drawn at 20% opacity; enabled ones at full opacity.
-            Dim dblOpacity As Double = (2 / 10)
+            Dim dblOpacity As Double = 0.2
             '印刷以外(初期化)
             If bolInit Then
                 '保存関連

@@ -96,9 +96,7 @@ Public Class clsPdfInfo
 	''' </summary>
 	Private Shared Function GetDicItem(ByVal dicInfo As System.Collections.Generic.Dictionary(Of String, String), ByVal strKey As String) As String
 		Try
-			Dim strItem As String = dicInfo(strKey)
-
-			Return strItem
+			Return dicInfo(strKey)
 		Catch ex As Exception
 			Return ""
 		End Try

@@ -96,8 +96,8 @@ Public Class clsSearch
 
 			' The tables are built once, on the first search. Later searches reuse them and only
 			' clear their rows. The file list and the thumbnail list share tblListView.
-			If lstView.DataContext Is Nothing = True _
-			Or lstLog.DataContext Is Nothing = True Then
+			If lstView.DataContext Is Nothing _
+			Or lstLog.DataContext Is Nothing Then
 				'DataTable初版作成
 				lstView.Items.Clear()
 				lstThumbnail.Items.Clear()
@@ -187,7 +187,6 @@ Public Class clsSearch
 		Try
 			Dim objWorker As BackgroundWorker = CType(sender, BackgroundWorker)
 			Dim bolCanceld As Boolean = False
-            Dim strLogFolder As String = ""
             For Each strParentFolder As String In aryFolders
                 '中断確認
                 If bolCanceld = True Then
@@ -387,7 +386,6 @@ Public Class clsSearch
         Try
             For Each row As DataRow In tblListView.Rows
                 Dim strKey As String = CStr(row("Key"))
-                Dim img As New BitmapImage
                 If row("Image") Is DBNull.Value Then
                     row("Image") = clsFunction.GetPdfImage(strKey, bytListMode, objAppForm.strWorkPath)
                 End If

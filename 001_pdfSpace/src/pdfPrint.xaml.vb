@@ -140,10 +140,6 @@ Class pdfPrint
 
 
     Private Sub pqm_OnJobStatusChange(ByVal Sender As Object, ByVal e As PrintJobChangeEventArgs)
-        Dim strJob As String = ""
-        strJob += e.JobID.ToString + "|"
-        strJob += e.JobName
-
         ' JobStatus is a set of flags, so Spooling is tested with a bit mask.
         If (e.JobStatus And PrintJobStatus.Spooling) = PrintJobStatus.Spooling Then
             If dicSpooling.ContainsKey(e.JobID) = False Then

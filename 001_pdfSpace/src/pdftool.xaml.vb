@@ -203,8 +203,7 @@ Partial Public Class pdfSpace
             lstSearchThumbnail.ItemContainerStyleSelector = New StockListItemStyleSelector(mnuSearchList, Nothing, intSearchThumbnailSize)
             SetPrintEnable(Me, True)
 
-            ' This reads as (strOpenFileName = "") = False, i.e. a file name was given.
-            If strOpenFileName = "" = False Then
+            If strOpenFileName <> "" Then
                 OpenLnkFile(Me, strOpenFileName)
             End If
 
@@ -852,10 +851,10 @@ Partial Public Class pdfSpace
             For Each drvTmp In aryCheckArray
                 Dim strRowKey As String = FilePath(drvTmp("ParentFolder"), drvTmp("Name"))
                 lstCurrentList.Add(strRowKey)
-                If CInt(lstNow.IndexOf(strRowKey)) > intLastMoveIndex Then
-                    lstNew.Add(CInt(lstNow.IndexOf(strRowKey) - 1))
+                If lstNow.IndexOf(strRowKey) > intLastMoveIndex Then
+                    lstNew.Add(lstNow.IndexOf(strRowKey) - 1)
                 Else
-                    lstNew.Add(CInt(lstNow.IndexOf(strRowKey)))
+                    lstNew.Add(lstNow.IndexOf(strRowKey))
                 End If
                 intLastMoveIndex += 1
             Next
@@ -952,10 +951,10 @@ Partial Public Class pdfSpace
                 lstCurrentList.Add(strRowKey)
                 ' Example: with A,B,C,D and A and C checked, C (index 2) targets 3, then A (index
                 ' 0) targets 1, so lstNew holds [3,1].
-                If CInt(lstNow.IndexOf(strRowKey)) < intLastMoveIndex Then
-                    lstNew.Add(CInt(lstNow.IndexOf(strRowKey) + 1))
+                If lstNow.IndexOf(strRowKey) < intLastMoveIndex Then
+                    lstNew.Add(lstNow.IndexOf(strRowKey) + 1)
                 Else
-                    lstNew.Add(CInt(lstNow.IndexOf(strRowKey)))
+                    lstNew.Add(lstNow.IndexOf(strRowKey))
                 End If
                 intLastMoveIndex -= 1
             Next
@@ -1355,11 +1354,11 @@ Partial Public Class pdfSpace
         Try
 
             ' 初回検索時init
-            If objFileSearch.tblListView Is Nothing = False Then
+            If objFileSearch.tblListView IsNot Nothing Then
                 ' Each result table may be Nothing, so it is checked before its rows are cleared.
                 objFileSearch.tblListView.Rows.Clear()
             End If
-            If objFileSearch.tblListLog Is Nothing = False Then
+            If objFileSearch.tblListLog IsNot Nothing Then
                 objFileSearch.tblListLog.Rows.Clear()
             End If
 
