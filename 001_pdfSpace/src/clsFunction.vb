@@ -161,7 +161,7 @@ Public Class clsFunction
             clsW.strSize = GetFileSize(fl.Length)
             clsW.datUpdateDate = System.IO.File.GetLastWriteTime(strPdfPath)
             clsW.strStatus = ""
-            clsW.intStatus = 0
+            clsW.intStatus = clsFileData.Status.Normal
             clsW.strMemo = ""
             dicTmp.Add(strPdfPath, clsW)
 
@@ -198,7 +198,7 @@ Public Class clsFunction
             Try
                 Dim th As New Thumbnail
                 Dim img As System.Drawing.Image
-                img = th.GetThumbnailImage(strPdfPath, 150)
+                img = th.GetThumbnailImage(strPdfPath, pdfSpace.intThumbnailSize)
                 Dim strBitMap As String
                 strBitMap = GetTempPathName(strWorkPath)
                 ' The JPEG stays in the work folder and is loaded from there through a file Uri.
@@ -411,16 +411,16 @@ Public Class clsFunction
                 ' and stores the new time.
                 If datUpdate <> clsF.datUpdateDate Then
                     clsF.datUpdateDate = datUpdate
-                    clsF.intStatus = 1
+                    clsF.intStatus = clsFileData.Status.Updated
                     clsF.strStatus = "更新あり"
                 Else
-                    clsF.intStatus = 0
+                    clsF.intStatus = clsFileData.Status.Normal
                 End If
             Else
                 ' Size and date are cleared so the row shows empty values for a missing file.
                 clsF.strSize = ""
                 clsF.datUpdateDate = Nothing
-                clsF.intStatus = 2
+                clsF.intStatus = clsFileData.Status.Deleted
                 clsF.strStatus = "ファイルなし"
             End If
         Next

@@ -250,7 +250,7 @@ Public Class clsSearch
                     objClsData.strName = fi.Name
                     objClsData.datUpdateDate = fi.LastWriteTime
                     objClsData.strStatus = ""
-                    objClsData.intStatus = 0
+                    objClsData.intStatus = clsFileData.Status.Normal
                     objClsData.strMemo = ""
                     objClsData.strSize = clsFunction.GetFileSize(fi.Length)
                     dicFiles.Add(strFile, objClsData)

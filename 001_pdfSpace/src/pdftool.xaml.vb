@@ -628,7 +628,7 @@ Partial Public Class pdfSpace
 
             Dim objDlg As New Microsoft.Win32.OpenFileDialog()
             objDlg.FileName = ""
-            objDlg.DefaultExt = "*.pdflnk"
+            objDlg.DefaultExt = "*" & ExtOflnk
             ' The filter has the form "display name|*extension".
             objDlg.Filter = NameOflnk & "|*" & ExtOflnk
             ' ファイル選択ダイアログを開く

@@ -320,7 +320,7 @@ namespace WpfMelriraControl
             // Maps the displayed width onto 0..359 regardless of actual size. For example, X = 180
             // on a 360-wide area gives hue 180. X at the right edge would give 360, so it is
             // clamped.
-            int h2 = (int)(pos.X * 360 / w);
+            int h2 = (int)(pos.X * HueCircumference / w);
             if (HueCircumference <= h2)
             {
                 h2 = HueCircumference - 1;
