@@ -228,7 +228,7 @@ Partial Public Class pdfSpace
     End Sub
 
     ''' <summary>
-    ''' 字較見のリスト表示を切り替える。
+    ''' PDF一覧のリスト表示を切り替える。
     ''' </summary>
     ''' <param name="bytMode">
     ''' numListMode.FileList　:ListView表示
@@ -257,7 +257,7 @@ Partial Public Class pdfSpace
     End Sub
 
     ''' <summary>
-    ''' 検索したリのスト表示を切り替える。
+    ''' 検索したリストの表示を切り替える。
     ''' </summary>
     ''' <param name="bytMode">
     ''' numListMode.FileList　:ListView表示
@@ -847,7 +847,7 @@ Partial Public Class pdfSpace
 
             Dim intLastMoveIndex As Integer = 0
 
-            ' 字較見ファイルのインデックスを算出
+            ' 移動先のインデックスを算出
             For Each drvTmp In aryCheckArray
                 Dim strRowKey As String = FilePath(drvTmp("ParentFolder"), drvTmp("Name"))
                 lstCurrentList.Add(strRowKey)
@@ -865,7 +865,8 @@ Partial Public Class pdfSpace
             Next
 
             ' Keys go back in the same top-down order their targets were computed, lowest index
-            ' first, so later targets are not shifted. The example above ends as B,A,D,C.
+            ' first, so later targets are not shifted. With A,B,C,D and A and C checked, A stays
+            ' at 0 and C goes in at 1, giving A,C,B,D.
             For Each drvTmp In aryCheckArray
                 Dim strRowKey = FilePath(drvTmp("ParentFolder"), drvTmp("Name"))
                 lstNow.Insert(CInt(lstNew(aryCheckArray.IndexOf(drvTmp))), strRowKey)
@@ -942,7 +943,7 @@ Partial Public Class pdfSpace
             ' starts at the last row index, so a checked block already at the bottom stays put.
             Dim intLastMoveIndex As Integer = lstFile.Items.Count - 1
 
-            ' 字較見ファイルのインデックスを算出
+            ' 移動先のインデックスを算出
             For intIndex As Integer = aryCheckArray.Count - 1 To 0 Step -1
 
                 row = aryCheckArray(intIndex)
@@ -1083,7 +1084,7 @@ Partial Public Class pdfSpace
                 aryPdfArray.Add(strKey)
             Next
 
-            ' 会場プレヴューアドビを呼び出す（複数pdf）
+            ' アドビを呼び出す（複数pdf）
             OpenPdf(Me, aryPdfArray)
 
         Catch ex As Exception
