@@ -161,9 +161,9 @@ Class pdfPrint
         Try
             strRet = ""
             If strPrinter.StartsWith("\\") Then
-                Dim strAry As String = strPrinter.Substring(2)
-                Dim strTmp = strAry.Split(New Char() {"\"c})
-                strRet = "\\" + strTmp(0)
+                Dim strServerQueue As String = strPrinter.Substring(2)
+                Dim aryServerQueue = strServerQueue.Split(New Char() {"\"c})
+                strRet = "\\" + aryServerQueue(0)
 
             End If
 
